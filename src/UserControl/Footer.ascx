@@ -1,0 +1,2 @@
+<%@ Control AutoEventWireup="false" Inherits="UserControl_Footer" %>
+<div class="footer">Inventory</div>
