@@ -508,7 +508,7 @@ Public Class Inventory_ReceiveFromOrder
                     materialTotalPrice = objDocData.DocDetailList(i).MaterialNetPrice
                     materialRow = -1
                     Me.hdfIndexList.Value = i
-                    Me.ddlDiscount.SelectedValue = 1
+                    isMaterialForOpenDiscount = (Me.ddlDiscount.SelectedValue = 2)
                 Else
                     If objDocData.DocumentStatus = 1 Then
                     End If

@@ -254,7 +254,7 @@ Namespace POSInventoryPOROModule
             Dim documentNumber As String = docData.DocumentNumber
             If docData.DocumentStatus = 0 Then
                 Dim dt As DataTable = Query("SELECT t.DocumentTypeHeader, (SELECT COUNT(*) FROM document d WHERE d.ShopID=@p0 AND d.DocumentTypeID=t.DocumentTypeID AND d.DocumentNumber<>'') AS Numbered FROM documenttype t WHERE t.DocumentTypeID=@p1", docData.DocumentShopID, docData.DocumentTypeID)
-                documentNumber = dt.Rows(0)("DocumentTypeHeader") & (dt.Rows(0)("Numbered") + 1).ToString("000000")
+                documentNumber = dt.Rows(0)("DocumentTypeHeader") & (CInt(dt.Rows(0)("Numbered")) + 1).ToString("000000")
             End If
             Execute("UPDATE document SET DocumentDate=@p0, VendorID=@p1, VendorGroupID=@p2, VendorShopID=@p3, DocumentNote=@p4, InvoiceRef=@p5, DocumentNumber=@p6, DocumentStatus=1, UpdateStaffID=@p7 WHERE DocumentID=@p8 AND ShopID=@p9",
                     documentDate, vendorID, vendorGroupID, vendorShopID, note, invoiceNo, documentNumber, staffID, docData.DocumentID, docData.DocumentShopID)
