@@ -1925,7 +1925,32 @@ Public Class Inventory_ReceiveFromOrder
     End Sub
 
     Protected Sub btnUpload_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnUpload.ServerClick
+        Dim documentOldID As Integer = 0
+        Dim documentOldShopID As Integer = 0
+        Dim errorMessage As String = ""
+        Dim arrListString As New List(Of String())
+        If Request.QueryString("Action") Is Nothing Or CDbl(Request.QueryString("Action")) = 1 Then
 
+            documentOldID = hdfDocumentID.Value
+            documentOldShopID = hdfDocumentShopID.Value
+        Else
+
+            documentOldID = Request.QueryString("DocumentID")
+            documentOldShopID = Request.QueryString("DocumentShopID")
+        End If
+
+        Dim pathFile As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".txt")
+        If FileUpload1.HasFile Then FileUpload1.SaveAs(pathFile)
+        Dim imported As Boolean = SetListOFString(pathFile, arrListString, documentOldID, documentOldShopID, errorMessage)
+        IO.File.Delete(pathFile)
+        If imported Then
+            Response.Redirect("ReceiveFromOrder.aspx?Action=2&DocumentID=" & documentOldID & "&DocumentShopID=" & documentOldShopID & pms_url)
+        Else
+            msgResponse.Text = errorMessage
+            Call LoadNewDocument(documentOldShopID, documentOldID, 0, 0, errorMessage)
+            Call DisableButton(docData)
+            Call ShowReport(docData, FocusControl.Initail)
+        End If
     End Sub
 
     Function SetListOFString(ByVal pathFile As String, ByRef arrListString As List(Of String()), ByVal documentId As Integer, ByVal shopId As Integer, ByRef resultText As String) As Boolean
