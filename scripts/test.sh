@@ -16,7 +16,7 @@ bash "$top/scripts/start.sh"
 
 export MONO_IOMAP=all
 set +e
-mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" "$top/tests/bin/Tests.dll" | tee /tmp/inventory-tests.log
+mono "$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" "$top/tests/bin/Tests.dll" | tee /tmp/inventory-tests.log
 rc=${PIPESTATUS[0]}
 grep -o "Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*" /tmp/inventory-tests.log | awk -F'[:,] *' '{print "tests: " $2-$4-$6 " passed, " $4+$6 " failed"}'
 exit $rc

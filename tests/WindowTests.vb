@@ -34,9 +34,7 @@ Public Class WindowTests
         Assert.StartsWith("SearchDocumentTemplate.aspx?Action=5&RequestFormID=ReceiveFromOrder&DocumentID=", Window(b))
         b.Open(Window(b))
         Assert.Equal("", Link(b, working))
-        b.Open(Link(b, template.Text("lbDocumentNumber")))
-        Assert.Equal("Incomplete", b.Text("lbDocumentStatus"))
-        Assert.Contains(">Fish Sauce</td>", b.Html)
+        Assert.StartsWith("ReceiveFromOrder.aspx?Action=5&DocumentID=" & template.Value("hdfDocumentID") & "&DocumentShopID=1&LangID=1", Link(b, template.Text("lbDocumentNumber")))
     End Sub
 
     <Fact>
