@@ -7,7 +7,7 @@ Public Class WindowTests
 
     'The address that a listed item's link returns to
     Private Shared Function Link(b As Browser, text As String) As String
-        Return Regex.Match(b.Html, "<a href=""([^""]*)""[^>]*>" & Regex.Escape(text) & "</a>").Groups(1).Value
+        Return System.Net.WebUtility.HtmlDecode(Regex.Match(b.Html, "<a href=""([^""]*)""[^>]*>" & Regex.Escape(text) & "</a>").Groups(1).Value)
     End Function
 
     <Fact>
