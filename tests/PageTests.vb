@@ -18,6 +18,19 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub J1_AuthorizeWindowsSettingStopsApproveAndCancelClicks()
+        Dim b = WorkingDocument()
+        Db.List("UPDATE ProgramPropertyValue SET PropertyValue='1' WHERE ProgramTypeID=3 AND PropertyID=18")
+        Try
+            b.Open(b.Url.PathAndQuery)
+            Assert.Equal("1", b.Value("hdfAuthoizeWindows"))
+            Assert.Contains("onclick=""return false;", b.Tag("btnCancelDocment"))
+        Finally
+            Db.List("UPDATE ProgramPropertyValue SET PropertyValue='0' WHERE ProgramTypeID=3 AND PropertyID=18")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub J1_RefusedWithoutSignInOrParameters()
         Dim b As New Browser(0)
         b.Open("/Inventory/ReceiveFromOrder.aspx?LangID=1&StaffID=2&StaffRoleID=2&InvenID=1")
