@@ -2,7 +2,6 @@ Namespace POSInventoryPOROModule
 
     Public Class DocDetail_Data
         Public DocDetailID As Integer
-        Public MaterialID As Integer
         Public MaterialCode As String = ""
         Public MaterialName As String = ""
         Public UnitID As Integer
@@ -82,16 +81,12 @@ Namespace POSInventoryPOROModule
         Private objDB As POSMySQL.POSControl.CDBUtil
         Private objCnn As MySql.Data.MySqlClient.MySqlConnection
         Private staffID As Integer
-        Private invID As Integer
-        Private langID As Integer
         Private rights As DataRow
 
         Public Sub New(ByVal objDB As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal staffID As Integer, ByVal invID As Integer, ByVal langID As Integer)
             Me.objDB = objDB
             Me.objCnn = objCnn
             Me.staffID = staffID
-            Me.invID = invID
-            Me.langID = langID
             Dim dt As DataTable = Query("SELECT r.* FROM staffs s INNER JOIN staffrole r ON s.StaffRoleID=r.StaffRoleID WHERE s.StaffID=@p0", staffID)
             If dt.Rows.Count > 0 Then rights = dt.Rows(0)
         End Sub
@@ -178,7 +173,7 @@ Namespace POSInventoryPOROModule
                 .ApproveDocStaffID = row("ApproveStaffID"), .CancelStaffID = row("CancelStaffID")}
             For Each row In Query("SELECT dd.*, m.MaterialCode, m.MaterialName, IFNULL(l.UnitLargeName,'') AS UnitLargeName FROM docdetail dd INNER JOIN materials m ON dd.MaterialID=m.MaterialID " &
                                   "LEFT JOIN unitlarge l ON dd.UnitLargeID=l.UnitLargeID WHERE dd.DocumentID=@p0 AND dd.ShopID=@p1 ORDER BY dd.DocDetailID", documentID, shopID).Rows
-                Dim detail As New DocDetail_Data With {.DocDetailID = row("DocDetailID"), .MaterialID = row("MaterialID"), .MaterialCode = row("MaterialCode"), .MaterialName = row("MaterialName"),
+                Dim detail As New DocDetail_Data With {.DocDetailID = row("DocDetailID"), .MaterialCode = row("MaterialCode"), .MaterialName = row("MaterialName"),
                     .UnitID = row("UnitLargeID"), .UnitName = row("UnitLargeName"), .Amount = row("Amount"), .PricePerUnit = row("PricePerUnit"), .DiscountAmount = row("DiscountAmount"),
                     .DiscountPercent = row("DiscountPercent"), .MaterialDiscount = row("MaterialDiscount"), .MaterialNetPrice = row("MaterialNetPrice"), .MaterialVAT = row("MaterialVAT"), .MaterialVATType = row("MaterialVATType")}
                 docData.DocDetailList.Add(detail)

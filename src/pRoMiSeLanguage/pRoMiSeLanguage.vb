@@ -1,7 +1,6 @@
 Namespace pRoMiSeLanguage
 
     Public Class Language_Data
-        Public ItemID As Integer
         Public Lang As String = ""
     End Class
 
@@ -14,7 +13,7 @@ Namespace pRoMiSeLanguage
             For Each page In doc.Root.Elements("Page").Where(Function(p) CInt(p.@ID) = pageID)
                 For Each group In page.Elements("Group").Where(Function(g) CInt(g.@ID) = groupID)
                     For Each item In group.Elements("Item").Where(Function(i) itemID = -1 OrElse CInt(i.@ID) = itemID)
-                        list.Add(New Language_Data With {.ItemID = CInt(item.@ID), .Lang = item.Attribute("L" & langID).Value})
+                        list.Add(New Language_Data With {.Lang = item.Attribute("L" & langID).Value})
                     Next
                 Next
             Next
