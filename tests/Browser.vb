@@ -128,4 +128,9 @@ Public Module Flows
         Return b
     End Function
 
+    'The page's address for a document, as its links give it to the staff
+    Public Function DocumentPage(documentID As String, action As Integer, Optional staffID As Integer = 2) As String
+        Return "/Inventory/ReceiveFromOrder.aspx?Action=" & action & "&DocumentID=" & documentID & "&DocumentShopID=1&LangID=1&StaffID=" & staffID & "&StaffRoleID=" & staffID & "&InvenID=1"
+    End Function
+
 End Module

@@ -6,7 +6,7 @@ Public Class DocumentTests
 
     Private Shared Function Opened(documentID As String, Optional staffID As Integer = 2, Optional action As Integer = 2) As Browser
         Dim b As New Browser(staffID)
-        b.Open("ReceiveFromOrder.aspx?Action=" & action & "&DocumentID=" & documentID & "&DocumentShopID=1&LangID=1&StaffID=" & staffID & "&StaffRoleID=" & staffID & "&InvenID=1")
+        b.Open(DocumentPage(documentID, action, staffID))
         Return b
     End Function
 

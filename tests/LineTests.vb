@@ -4,10 +4,6 @@ Public Class LineTests
         Return Db.List("SELECT d.*, m.MaterialCode FROM docdetail d INNER JOIN materials m ON d.MaterialID=m.MaterialID WHERE DocumentID=" & b.Value("hdfDocumentID") & " ORDER BY DocDetailID").Rows
     End Function
 
-    Private Shared Function Query(b As Browser, action As Integer) As String
-        Return "ReceiveFromOrder.aspx?Action=" & action & "&DocumentID=" & b.Value("hdfDocumentID") & "&DocumentShopID=1&LangID=1&StaffID=2&StaffRoleID=2&InvenID=1"
-    End Function
-
     <Fact>
     Public Sub J6_LookUpFillsTheLineByVATType()
         Dim b = WorkingDocument()
@@ -42,7 +38,7 @@ Public Class LineTests
     <Fact>
     Public Sub J9_EditALineAndCancelAnEdit()
         Dim b = WorkingDocument("M001", "M002")
-        Dim edit = Query(b, 3) & "&ModeEdit=1&DocDetailID=" & Lines(b)(1)("DocDetailID")
+        Dim edit = DocumentPage(b.Value("hdfDocumentID"), 3) & "&ModeEdit=1&DocDetailID=" & Lines(b)(1)("DocDetailID")
         b.Open(edit)
         Assert.Equal({"M002", "1.00", "3"}, {b.Value("txtCode"), b.Value("txtAmount"), b.Value("ddlUnit")})
         Assert.Contains(">Chicken Breast</td>", b.Html.Substring(b.Html.IndexOf("id=""tr1""")))
@@ -69,7 +65,7 @@ Public Class LineTests
     Public Sub ApprovedDocumentTakesNoLines()
         Dim b = WorkingDocument("M001")
         Dim other As New Browser()
-        other.Open(Query(b, 2))
+        other.Open(DocumentPage(b.Value("hdfDocumentID"), 2))
         b.Post("btnAppove")
         other.Post("txtCode", "txtCode=M002")
         other.Post("btnSaveMaterial")

@@ -43,7 +43,7 @@ Public Class PageTests
     <Fact>
     Public Sub J3_DocumentWithTwoLinesOpened()
         Dim b = WorkingDocument("M001", "M002")
-        b.Open("ReceiveFromOrder.aspx?Action=2&DocumentID=" & b.Value("hdfDocumentID") & "&DocumentShopID=1&LangID=1&StaffID=2&StaffRoleID=2&InvenID=1")
+        b.Open(DocumentPage(b.Value("hdfDocumentID"), 2))
         Assert.Equal("Working", b.Text("lbDocumentStatus"))
         Assert.StartsWith("RO", b.Text("lbDocumentNumber"))
         Assert.Equal("INV-1", b.Value("txtInvoice"))

@@ -213,12 +213,13 @@ Namespace POSInventoryPOROModule
         End Function
 
         Private Function CheckState(ByVal docData As Document_Data, ByVal allowed As Boolean, ByVal statuses As Integer(), ByVal action As String, ByRef resultText As String) As Boolean
+            Dim inState As Boolean = Array.IndexOf(statuses, docData.DocumentStatus) >= 0
             If Not allowed Then
                 resultText = "This staff may not " & action & " this document"
-            ElseIf Array.IndexOf(statuses, docData.DocumentStatus) < 0 Then
+            ElseIf Not inState Then
                 resultText = "A document in status " & docData.DocumentStatus & " can't " & action
             End If
-            Return allowed AndAlso Array.IndexOf(statuses, docData.DocumentStatus) >= 0
+            Return allowed AndAlso inState
         End Function
 
 #End Region

@@ -12,11 +12,9 @@ Namespace POSMySQL.POSControl
             Return DBParam.List(cnn, sql)
         End Function
 
-        Public Function sqlExecute(ByVal sql As String, ByVal cnn As MySql.Data.MySqlClient.MySqlConnection) As Integer
-            Using cmd As New MySql.Data.MySqlClient.MySqlCommand(sql, cnn)
-                Return cmd.ExecuteNonQuery()
-            End Using
-        End Function
+        Public Sub sqlExecute(ByVal sql As String, ByVal cnn As MySql.Data.MySqlClient.MySqlConnection)
+            DBParam.Execute(cnn, sql)
+        End Sub
 
     End Class
 
