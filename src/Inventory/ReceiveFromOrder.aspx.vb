@@ -125,7 +125,7 @@ Public Class Inventory_ReceiveFromOrder
             End If
 
             If Request.QueryString("StaffID") IsNot Nothing And IsNumeric(Request.QueryString("StaffID")) Then
-                staffID = Request.QueryString("StaffID")
+                staffID = User.Identity.Name
             Else
                 Response.Redirect("../logout.aspx")
             End If
@@ -1585,7 +1585,11 @@ Public Class Inventory_ReceiveFromOrder
     Protected Sub btnSave_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSave.ServerClick
         Dim result As Boolean
         Dim errorMessage As String = ""
-        Dim documentDate As New Date(RdoDocs_DdlYear.SelectedValue, RdoDocs_DdlMonth.SelectedValue, RdoDocs_DdlDay.SelectedValue)
+        Dim documentDate As Date
+        If Not Date.TryParseExact(RdoDocs_DdlYear.SelectedValue & "-" & RdoDocs_DdlMonth.SelectedValue & "-" & RdoDocs_DdlDay.SelectedValue, "yyyy-M-d", InvC, Globalization.DateTimeStyles.None, documentDate) Then
+            msgResponse.Text = "Invalid document date"
+            Exit Sub
+        End If
         Dim documentOldID As Integer = 0
         Dim documentOldShopID As Integer = 0
         Dim invShop As Integer = ddlInv.SelectedValue
@@ -1762,7 +1766,7 @@ Public Class Inventory_ReceiveFromOrder
 
             End If
         Catch ex As Exception
-
+            msgResponse.Text = ex.Message
         End Try
 
 
@@ -1966,7 +1970,7 @@ Public Class Inventory_ReceiveFromOrder
         Dim tableDummy = "dummymaterialforcratedocument_" & NowDatetxt & "_" & documentId.ToString & shopId.ToString
         Try
             If IO.File.Exists(pathFile) Then
-                Dim objReader As StreamReader = IO.File.OpenText(pathFile)
+                Using objReader As StreamReader = IO.File.OpenText(pathFile)
 
                 While (objReader.EndOfStream = False)
                     strLine = objReader.ReadLine()
@@ -1994,7 +1998,7 @@ Public Class Inventory_ReceiveFromOrder
 
                 End While
 
-                objReader.Close()
+                End Using
 
             End If
 
