@@ -11,7 +11,7 @@ Public Class DocumentTests
     End Function
 
     <Fact>
-    Public Sub J2_CreateMakesAnIncompleteDocumentOfToday()
+    Public Sub CreateMakesAnIncompleteDocumentOfToday()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser()
         b.Post("btnCreateDocument")
@@ -23,7 +23,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J4_SaveStoresTheHeaderAndNumbersTheDocument()
+    Public Sub SaveStoresTheHeaderAndNumbersTheDocument()
         Dim first = WorkingDocument()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser()
@@ -43,7 +43,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J5_VendorGroupListsItsVendors()
+    Public Sub VendorGroupListsItsVendors()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser()
         b.Post("btnCreateDocument")
@@ -53,7 +53,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J11_ApproveNeedsLinesAndAWorkingDocument()
+    Public Sub ApproveNeedsLinesAndAWorkingDocument()
         Dim b = WorkingDocument()
         b.Post("btnAppove")
         Assert.Contains("alert('Add at least one material before approving.');", b.Html)
@@ -70,7 +70,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J12_CancelGoesHomeAndIsRefusedTwice()
+    Public Sub CancelGoesHomeAndIsRefusedTwice()
         Dim b = WorkingDocument()
         Dim other As New Browser()
         b.Post("btnCancelDocment")
@@ -81,7 +81,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J12_OpeningThePageCancelsAnIncompleteDocument()
+    Public Sub OpeningThePageCancelsAnIncompleteDocument()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser()
         b.Post("btnCreateDocument")
@@ -91,7 +91,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J13_FromTemplateCopiesVendorAndLines()
+    Public Sub FromTemplateCopiesVendorAndLines()
         Dim template = WorkingDocument("M001", "M002")
         template.Post("btnAppove")
         Dim b = Opened(template.Value("hdfDocumentID"), action:=5)
@@ -105,7 +105,7 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
-    Public Sub J13_TemplateButtonHiddenWithoutTheFeature()
+    Public Sub TemplateButtonHiddenWithoutTheFeature()
         Db.List("UPDATE ProgramPropertyValue SET PropertyValue='0' WHERE ProgramTypeID=3 AND PropertyID=20")
         Try
             Assert.Contains("display:none", New Browser().Tag("btnCreateDocumentfromTemplate"))

@@ -9,7 +9,7 @@ Public Class ImportTests
     End Function
 
     <Fact>
-    Public Sub J18_ImportReplacesTheLinesAndSetsTheInvoice()
+    Public Sub ImportReplacesTheLinesAndSetsTheInvoice()
         Dim invoice = "IMP-" & Now.Ticks
         Dim b = WorkingDocument("M003")
         b.PostFile("btnUpload", ImportFile(invoice, "M001|2|240|0", "M002|3|105|1"))
@@ -19,7 +19,7 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub J18_UnknownMaterialShowsTheCodesAndLeavesTheLines()
+    Public Sub UnknownMaterialShowsTheCodesAndLeavesTheLines()
         Dim b = WorkingDocument("M003")
         b.PostFile("btnUpload", ImportFile("IMP-" & Now.Ticks, "M001|2|240|0", "ZZZ9|1|10|0"))
         Assert.Contains(">ZZZ9.</td>", b.Html.Substring(b.Html.IndexOf("id=""blValidateCode""")))
@@ -28,7 +28,7 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub J18_InvoiceOfAnApprovedDocumentIsRefused()
+    Public Sub InvoiceOfAnApprovedDocumentIsRefused()
         Dim file = ImportFile("IMP-" & Now.Ticks, "M001|1|120|0")
         Dim b = WorkingDocument()
         b.PostFile("btnUpload", file)

@@ -5,7 +5,7 @@ Public Class LineTests
     End Function
 
     <Fact>
-    Public Sub J6_LookUpFillsTheLineByVATType()
+    Public Sub LookUpFillsTheLineByVATType()
         Dim b = WorkingDocument()
         b.Post("txtCode", "txtCode=M003")
         Assert.Equal("Cooking Oil", b.Text("lbMaterialName"))
@@ -22,7 +22,7 @@ Public Class LineTests
     End Sub
 
     <Fact>
-    Public Sub J7_J8_UnitPriceAndAPercentLineInTheTotals()
+    Public Sub UnitPriceAndAPercentLineInTheTotals()
         Dim b = WorkingDocument("M001", "M002")
         b.Post("txtCode", "txtCode=M003")
         b.Post("ddlUnit", "ddlUnit=4")
@@ -36,7 +36,7 @@ Public Class LineTests
     End Sub
 
     <Fact>
-    Public Sub J9_EditALineAndCancelAnEdit()
+    Public Sub EditALineAndCancelAnEdit()
         Dim b = WorkingDocument("M001", "M002")
         Dim edit = DocumentPage(b.Value("hdfDocumentID"), 3) & "&ModeEdit=1&DocDetailID=" & Lines(b)(1)("DocDetailID")
         b.Open(edit)
@@ -53,7 +53,7 @@ Public Class LineTests
     End Sub
 
     <Fact>
-    Public Sub J10_DeleteTheTickedLines()
+    Public Sub DeleteTheTickedLines()
         Dim b = WorkingDocument("M001", "M002", "M003")
         Dim rows = Lines(b)
         b.Post("btnDelete", "chk=" & rows(0)("DocDetailID") & "," & rows(2)("DocDetailID"))

@@ -1,7 +1,7 @@
 Public Class PageTests
 
     <Fact>
-    Public Sub J1_SignedInWithNoWorkingDocument()
+    Public Sub SignedInWithNoWorkingDocument()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser()
         Assert.Equal("/Inventory/ReceiveFromOrder.aspx", b.Url.AbsolutePath)
@@ -18,7 +18,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub J1_AuthorizeWindowsSettingStopsApproveAndCancelClicks()
+    Public Sub AuthorizeWindowsSettingStopsApproveAndCancelClicks()
         Dim b = WorkingDocument()
         Db.List("UPDATE ProgramPropertyValue SET PropertyValue='1' WHERE ProgramTypeID=3 AND PropertyID=18")
         Try
@@ -31,7 +31,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub J1_RefusedWithoutSignInOrParameters()
+    Public Sub RefusedWithoutSignInOrParameters()
         Dim b As New Browser(0)
         b.Open("/Inventory/ReceiveFromOrder.aspx?LangID=1&StaffID=2&StaffRoleID=2&InvenID=1")
         Assert.Equal("/logout.aspx", b.Redirects(0))
@@ -41,7 +41,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub J3_DocumentWithTwoLinesOpened()
+    Public Sub DocumentWithTwoLinesOpened()
         Dim b = WorkingDocument("M001", "M002")
         b.Open(DocumentPage(b.Value("hdfDocumentID"), 2))
         Assert.Equal("Working", b.Text("lbDocumentStatus"))
@@ -55,7 +55,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub J19_ThaiTexts()
+    Public Sub ThaiTexts()
         Db.ClearWorkingDocuments(2)
         Dim b As New Browser(2, 2)
         Assert.Equal("รับสินค้าจากใบสั่งซื้อ", b.Text("lt"))

@@ -11,7 +11,7 @@ Public Class WindowTests
     End Function
 
     <Fact>
-    Public Sub J14_SearchDocumentOpensAChosenDocument()
+    Public Sub SearchDocumentOpensAChosenDocument()
         Dim b = WorkingDocument("M001")
         Dim number = b.Text("lbDocumentNumber")
         Db.ClearWorkingDocuments(2)
@@ -25,7 +25,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J13_TemplateWindowListsApprovedDocuments()
+    Public Sub TemplateWindowListsApprovedDocuments()
         Dim template = WorkingDocument("M002")
         template.Post("btnAppove")
         Dim b = WorkingDocument()
@@ -38,7 +38,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J15_SearchVendorChoosesGroupAndVendor()
+    Public Sub SearchVendorChoosesGroupAndVendor()
         Dim b = WorkingDocument()
         b.Post("btnSearchVendor")
         Assert.StartsWith("SearchVendors.aspx?Action=2&RequestFormID=ReceiveFromOrder&DocumentID=" & b.Value("hdfDocumentID"), Window(b))
@@ -48,7 +48,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J16_SearchMaterialFillsTheEntryRow()
+    Public Sub SearchMaterialFillsTheEntryRow()
         Dim b = WorkingDocument()
         Assert.StartsWith("../Inventory/SearchMaterials.aspx?Action=2&RequestFormID=ReceiveFromOrder&DocumentID=" & b.Value("hdfDocumentID"), Window(b))
         b.Open(Window(b))
@@ -57,7 +57,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J17_PrintShowsTheDocument()
+    Public Sub PrintShowsTheDocument()
         Dim b = WorkingDocument("M001", "M003")
         b.Post("btnPrint")
         Assert.StartsWith("Report/CRReportReceiveOrder.aspx?DocumentID=" & b.Value("hdfDocumentID"), Window(b))
