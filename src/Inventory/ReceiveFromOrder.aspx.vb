@@ -362,7 +362,7 @@ Public Class Inventory_ReceiveFromOrder
         Dim snbPreTable As Text.StringBuilder
         Dim snbPostTable As Text.StringBuilder
         Dim snbFoot As Text.StringBuilder
-        Dim FoodList As String = ""
+        Dim resultText As String = ""
         Dim isMaterialForOpenDiscount As Boolean = False
 
         If Me.ddlDiscount.SelectedValue = 2 Then
@@ -638,7 +638,7 @@ Public Class Inventory_ReceiveFromOrder
         Me.ft.Text = snbFoot.ToString
         If isGetMaterialDetail Then
 
-            Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, materialCode, FoodList)
+            Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, materialCode, resultText)
             If searchDetail.Count > 0 Then
                 Me.btnSaveMaterial.Disabled = False
                 Me.txtCode.Text = materialCode
@@ -691,7 +691,7 @@ Public Class Inventory_ReceiveFromOrder
             End Select
         Else
             If Not Request.QueryString("selMaterial") Is Nothing And actionBy = FocusControl.Initail Then
-                Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, Request.QueryString("MaterialCode"), FoodList)
+                Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data) = SearchMaterialByCodeAndName(docData, Request.QueryString("MaterialCode"), resultText)
 
                 If searchDetail.Count > 0 Then
 
@@ -949,10 +949,10 @@ Public Class Inventory_ReceiveFromOrder
 
         sqlVendor = ""
         Me.ddlVendor.Items.Clear()
-        Dim dtdepment As New DataTable
-        dtdepment = objDB.List("select * from vendorgroup where vendorgroupid=" & vendorGroupID, objCnn)
-        If dtdepment.Rows.Count > 0 Then
-            vendorShop = dtdepment.Rows(0)("shopid")
+        Dim dtVendorGroup As New DataTable
+        dtVendorGroup = objDB.List("select * from vendorgroup where vendorgroupid=" & vendorGroupID, objCnn)
+        If dtVendorGroup.Rows.Count > 0 Then
+            vendorShop = dtVendorGroup.Rows(0)("shopid")
         Else
             vendorShop = 1
         End If
@@ -1171,7 +1171,7 @@ Public Class Inventory_ReceiveFromOrder
     Sub InitailMaterialInControl(ByVal actionBy As FocusControl)
         'Search Material
         Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data)
-        Dim FoodList As String = ""
+        Dim resultText As String = ""
         Dim totalAmount As Decimal = 0.0
         Dim itemPrice As Decimal = 0.0
         Dim totalPrice As Decimal = 0.0
@@ -1182,13 +1182,13 @@ Public Class Inventory_ReceiveFromOrder
             isMaterialForOpenDiscount = True
         End If
 
-        If LoadNewDocument(Request.QueryString("DocumentShopID"), Request.QueryString("DocumentID"), Request.QueryString("OldDocumentShopID"), Request.QueryString("OldDocumentID"), FoodList) Then
+        If LoadNewDocument(Request.QueryString("DocumentShopID"), Request.QueryString("DocumentID"), Request.QueryString("OldDocumentShopID"), Request.QueryString("OldDocumentID"), resultText) Then
             Call DisableButton(docData)
             If Not Request.QueryString("ModeEdit") Is Nothing And actionBy = FocusControl.Initail Then
                 Call ShowReport(docData, FocusControl.Initail)
             Else
 
-                searchDetail = SearchMaterialByCodeAndName(docData, Me.txtCode.Text, FoodList)
+                searchDetail = SearchMaterialByCodeAndName(docData, Me.txtCode.Text, resultText)
 
                 If searchDetail.Count > 0 Then
 
@@ -1241,8 +1241,8 @@ Public Class Inventory_ReceiveFromOrder
 
             End If
         Else
-            msgResponse.Text = FoodList
-            Call CheckDocument(staffID, FoodList, False, docData)
+            msgResponse.Text = resultText
+            Call CheckDocument(staffID, resultText, False, docData)
             Call DisableButton(docData)
             Call ShowReport(docData, FocusControl.Initail)
 
@@ -1252,7 +1252,7 @@ Public Class Inventory_ReceiveFromOrder
     Sub SetMaterialInControl(ByVal focusControls As FocusControl, ByVal materialCode As String, ByVal updateRows As Boolean)
         'Search Material
         Dim searchDetail As List(Of POSInventoryPOROModule.ListMaterialDetail_Data)
-        Dim FoodList As String = ""
+        Dim resultText As String = ""
         Dim searchCode As String = ""
         Dim totalAmount As Decimal = 0.0
         Dim discountAmount As Decimal = 0.0
@@ -1281,7 +1281,7 @@ Public Class Inventory_ReceiveFromOrder
                 Call ShowReport(docData, focusControls)
             Else
 
-                searchDetail = SearchMaterialByCodeAndName(docData, searchCode, FoodList)
+                searchDetail = SearchMaterialByCodeAndName(docData, searchCode, resultText)
 
                 If searchDetail.Count > 0 Then
 
