@@ -263,7 +263,6 @@ Public Class Inventory_ReceiveFromOrder
 
     Sub SetLanguage()
         Try
-            Dim RowNumber As Integer = 0
             Dim LangFile As String = "Language02.xml"
             Dim Path As String = Request.PhysicalApplicationPath
             Path = Path + "\Resources\"
@@ -338,14 +337,9 @@ Public Class Inventory_ReceiveFromOrder
 
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.Document_Data, actionBy As FocusControl)
 
-        Dim preControl As String = ""
-        Dim PostControl As String = ""
-        Dim newControl As String = ""
-
         Dim rowGroup As Integer = 0
         Dim DocDetailIDEdit As Integer = -1
         Dim preClass As String = ""
-        Dim postClass As String = ""
 
         'Material Detail Value   
         Dim isGetMaterialDetail As Boolean = False
@@ -510,8 +504,6 @@ Public Class Inventory_ReceiveFromOrder
                     Me.hdfIndexList.Value = i
                     isMaterialForOpenDiscount = (Me.ddlDiscount.SelectedValue = 2)
                 Else
-                    If objDocData.DocumentStatus = 1 Then
-                    End If
                     If materialRow > -1 Then
                         If rowGroup = 0 Then
                             snbPreTable.Append("<tr class=""row1""" & preClass & ">")
@@ -1959,15 +1951,13 @@ Public Class Inventory_ReceiveFromOrder
 
     Function SetListOFString(ByVal pathFile As String, ByRef arrListString As List(Of String()), ByVal documentId As Integer, ByVal shopId As Integer, ByRef resultText As String) As Boolean
         Dim arr As String() = New String(6) {}
-        Dim chk_err As Boolean = True
-        Dim dt As New DataTable
         Dim intIndex As Integer
         Dim objSBuildder As New Text.StringBuilder
         Dim NowDatetxt As String = ""
         Dim strLine As String = ""
         Dim sql As String = ""
         NowDatetxt = Now.ToString("yyyyMMdd", InvC)
-        Dim tableDummy = "dummymaterialforcratedocument_" & NowDatetxt & "_" & documentId.ToString & shopId.ToString
+        Dim tableDummy = "dummymaterialforcratedocument_" & NowDatetxt & "_" & documentId & shopId
         Try
             If IO.File.Exists(pathFile) Then
                 Using objReader As StreamReader = IO.File.OpenText(pathFile)
@@ -2010,7 +2000,6 @@ Public Class Inventory_ReceiveFromOrder
             'Check material to Compare Dummy Data With Material (Have Or Have Not)
             Dim dtMaterials As New DataTable
             Dim sumMaterialChk As Integer = 0
-            Dim stepNumber As Integer = 0
 
             sql = "SELECT COUNT(*)AS totalRecord, mtp.* FROM  " & tableDummy & "  mtp LEFT JOIN materials mm ON mtp.materialcode=mm.materialcode WHERE mm.materialid IS NULL"
             dtMaterials = objDB.List(sql, objCnn)
@@ -2159,7 +2148,7 @@ Public Class Inventory_ReceiveFromOrder
             End If
 
         Catch ex As Exception
-            resultText = "!เกิดข้อผิลพลาดในการ Import File :" & ex.Message.ToString.Replace("'", "")
+            resultText = "!เกิดข้อผิลพลาดในการ Import File :" & ex.Message.Replace("'", "")
             Return False
 
         End Try
