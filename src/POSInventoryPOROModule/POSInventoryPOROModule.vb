@@ -14,6 +14,13 @@ Namespace POSInventoryPOROModule
         Public MaterialNetPrice As Decimal
         Public MaterialVAT As Decimal
         Public MaterialVATType As Integer
+
+        'The net price, with the VAT on top for VAT type 2
+        Public ReadOnly Property LineTotal As Decimal
+            Get
+                Return MaterialNetPrice + If(MaterialVATType = 2, MaterialVAT, 0)
+            End Get
+        End Property
     End Class
 
     Public Class DocSummary_Data
@@ -182,7 +189,7 @@ Namespace POSInventoryPOROModule
                     .Discount += detail.MaterialDiscount
                     .NetPrice += detail.MaterialNetPrice
                     .TotalVAT += detail.MaterialVAT
-                    .GrandTotal += detail.MaterialNetPrice + If(detail.MaterialVATType = 2, detail.MaterialVAT, 0)
+                    .GrandTotal += detail.LineTotal
                 End With
             Next
             Return True
@@ -194,8 +201,7 @@ Namespace POSInventoryPOROModule
 
         'The line's total: amount times price less the discount (an amount, or a percent), with VAT on top for VAT type 2
         Public Function CalculateMaterialTotalPrice(ByVal amount As Decimal, ByVal pricePerUnit As Decimal, ByVal discount As Decimal, ByVal isPercentDiscount As Boolean, ByVal vatType As Integer) As Decimal
-            Dim detail As DocDetail_Data = CalculateDetail(amount, pricePerUnit, If(isPercentDiscount, 0, discount), If(isPercentDiscount, discount, 0), vatType)
-            Return detail.MaterialNetPrice + If(vatType = 2, detail.MaterialVAT, 0)
+            Return CalculateDetail(amount, pricePerUnit, If(isPercentDiscount, 0, discount), If(isPercentDiscount, discount, 0), vatType).LineTotal
         End Function
 
         'VAT type 0 none, 1 included in the price, 2 added on top

@@ -31,7 +31,7 @@ Public Class Inventory_Report_CRReportReceiveOrder
                 With docData.DocDetailList(i)
                     html.Append("<tr><td>" & i + 1 & "</td><td>" & Server.HtmlEncode(.MaterialCode) & "</td><td>" & Server.HtmlEncode(.MaterialName) & "</td><td>" & .Amount.ToString(formatObject.MaterialQtyFormat, InvC) &
                                 "</td><td>" & Server.HtmlEncode(.UnitName) & "</td><td>" & .PricePerUnit.ToString(formatObject.CurrencyFormat, InvC) & "</td><td>" & .MaterialDiscount.ToString(formatObject.CurrencyFormat, InvC) &
-                                "</td><td>" & "NEV".Chars(.MaterialVATType) & "</td><td>" & (.MaterialNetPrice + If(.MaterialVATType = 2, .MaterialVAT, 0)).ToString(formatObject.CurrencyFormat, InvC) & "</td></tr>")
+                                "</td><td>" & "NEV".Chars(.MaterialVATType) & "</td><td>" & .LineTotal.ToString(formatObject.CurrencyFormat, InvC) & "</td></tr>")
                 End With
             Next
             Dim names As String() = {"Sub Total", "Discount", "Net Price", "Total VAT", "Grand Total"}
